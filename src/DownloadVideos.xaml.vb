@@ -51,6 +51,7 @@ Partial Public Class DownloadVideosWindow
                     c.Dispose()
                     cn.Close()
                 End If
+                sFileName = DownloadVideo(row(6), row(1))
                 ' Cancel pressed while this session ran leaves its state below '100', so it is
                 ' picked up again on the next run.
                 If CancelDownload = False Then
