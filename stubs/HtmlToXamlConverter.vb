@@ -34,7 +34,6 @@ Namespace HTMLConverter
         End Sub
 
         Private Sub AddElement(ByVal element As HtmlNode, ByVal container As XElement)
-            Dim href = element.GetAttributeValue("href", String.Empty)
             Select Case element.Name
                 Case "br"
                     Inlines(container).Add(New XElement(Presentation + "LineBreak"))
@@ -43,6 +42,7 @@ Namespace HTMLConverter
                 Case "i", "em"
                     AddSpan(element, container, New XElement(Presentation + "Italic"))
                 Case "a"
+                    Dim href = element.GetAttributeValue("href", String.Empty)
                     If href.Length = 0 Then
                         AddChildren(element, container)
                     Else
