@@ -24,7 +24,8 @@ Partial Public Class DownloadVideosWindow
         Try
             da.Fill(dsSession, "Session")
         Catch ex As Exception
-
+            lblCurrentDownloadTopic.Content = "Error - " & ex.Message
+            Exit Sub
         End Try
 
         txtDetails.Text &= "Beginning Download " & Now() & vbNewLine
@@ -149,11 +150,16 @@ Partial Public Class DownloadVideosWindow
         oCmd.CommandText = sSQL
         oCmd.Parameters.AddWithValue("@Id", If(id, String.Empty))
         ' A count above zero means a tracking row already exists for this Id.
-        If oCmd.ExecuteScalar > 0 Then
-            Return True
-        Else
-            Return False
-        End If
+        Try
+            If oCmd.ExecuteScalar > 0 Then
+                Return True
+            Else
+                Return False
+            End If
+        Finally
+            oCmd.Dispose()
+            cn.Close()
+        End Try
     End Function
 
     Private Sub btnFixDownloaded_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnFixDownloaded.Click
@@ -171,10 +177,11 @@ Partial Public Class DownloadVideosWindow
             ' Only sessions whose tracking row reached '100' are marked.
             oCmd.CommandText = "Update Session set VideoDownload=1 where Session.id in (select id from Downloadtrack where DownloadState='100')"
             Dim retCode = oCmd.ExecuteNonQuery()
+            oCmd.Dispose()
+            cn.Close()
+            MsgBox("Video Data Updated. Close and Reopen Application")
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
-
-        MsgBox("Video Data Updated. Close and Reopen Application")
     End Sub
 End Class

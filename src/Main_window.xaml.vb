@@ -20,6 +20,8 @@ Class PdcViewerWindow
     Try
       DaIQ.Fill(DsIQ)
     Catch ex As Exception
+      MsgBox(ex.Message)
+      Exit Sub
     End Try
     For Each Row In DsIQ.Tables(0).Rows
       Dim lstItem As New ListViewItem()
@@ -51,7 +53,8 @@ Class PdcViewerWindow
     Try
       da.Fill(ds)
     Catch ex As Exception
-
+      MsgBox(ex.Message)
+      Exit Sub
     End Try
     Row = ds.Tables(0).Rows(0)
 
@@ -70,7 +73,8 @@ Class PdcViewerWindow
       Try
         da2.Fill(ds2)
       Catch ex As Exception
-
+        MsgBox(ex.Message)
+        Exit Sub
       End Try
       Row2 = ds2.Tables(0).Rows(0)
       medVideo.Source = New Uri(Environment.CurrentDirectory + "\Videos\" & Row2(3))
@@ -122,6 +126,8 @@ Class PdcViewerWindow
     objSqlCommand.CommandText = strSql
     objSqlCommand.Parameters.AddWithValue("@Id", Id)
     SpeakerBlogUrl = objSqlCommand.ExecuteScalar()
+    objSqlCommand.Dispose()
+    objMyConnection.Close()
     ' An empty blog field returns before splitting.
     If SpeakerBlogUrl.Length = 0 Then Return Nothing
 
@@ -134,8 +140,6 @@ Class PdcViewerWindow
       End If
 
     Next
-    objSqlCommand.Dispose()
-    objMyConnection.Close()
     Return blogLinks
   End Function
 #End Region
