@@ -1,6 +1,6 @@
 Imports System.Data.SqlServerCe
 Imports System.Data
-Imports System.windows.Markup
+Imports System.Windows.Markup
 Imports System.IO
 Imports System.Windows.Controls
 Imports System.Windows.Documents
@@ -103,11 +103,11 @@ Class PdcViewerWindow
 #End Region
 
 #Region "Functions"
-  Private Sub bntDownload_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnDownload.Click
-    Dim obj As New DownloadVideosWindow()
+  Private Sub btnDownload_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnDownload.Click
+    Dim downloadWindow As New DownloadVideosWindow()
     ' Setting the owner keeps the download window above this one.
-    obj.Owner = Me
-    obj.Show()
+    downloadWindow.Owner = Me
+    downloadWindow.Show()
 
   End Sub
 
