@@ -47,8 +47,7 @@ Partial Public Class DownloadVideosWindow
                         cn.Open()
                     End If
                     c.Connection = cn
-                    If c.ExecuteNonQuery < 1 Then
-                    End If
+                    c.ExecuteNonQuery()
                     c.Dispose()
                     cn.Close()
                 End If
@@ -64,8 +63,7 @@ Partial Public Class DownloadVideosWindow
                     If cn.State = ConnectionState.Closed Then
                         cn.Open()
                     End If
-                    If c.ExecuteNonQuery < 1 Then
-                    End If
+                    c.ExecuteNonQuery()
 
                     c.CommandText = "update Session set VideoDownload='1' where Id=@Id"
                     c.Parameters.Clear()
@@ -139,7 +137,6 @@ Partial Public Class DownloadVideosWindow
     End Sub
 
     Private Function CheckifPresent(ByVal id As String) As Boolean
-        Dim dsSession As New DataSet
         Dim cn As New SqlCeConnection("Data Source=SessionsData.sdf")
         Dim sSQL As String = "SELECT count(Id) from downloadtrack where DownloadTrack.Id = @Id"
         Dim oCmd As New SqlCeCommand
@@ -176,7 +173,7 @@ Partial Public Class DownloadVideosWindow
             oCmd.Connection = cn
             ' Only sessions whose tracking row reached '100' are marked.
             oCmd.CommandText = "Update Session set VideoDownload=1 where Session.id in (select id from Downloadtrack where DownloadState='100')"
-            Dim retCode = oCmd.ExecuteNonQuery()
+            oCmd.ExecuteNonQuery()
             oCmd.Dispose()
             cn.Close()
             MsgBox("Video Data Updated. Close and Reopen Application")

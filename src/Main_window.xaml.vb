@@ -114,7 +114,6 @@ Class PdcViewerWindow
   Private Function GenerateBlogLinks(ByVal Id As String) As String
 
     Dim SpeakerBlogUrl As String
-    Dim ds As New DataSet
     Dim objMyConnection As New SqlCeConnection("Data Source=SessionsData.sdf")
     Dim strSql As String = "SELECT SpeakerBlog from Session where Session.Id = @Id"
     Dim objSqlCommand As New SqlCeCommand
